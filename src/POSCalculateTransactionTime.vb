@@ -32,7 +32,7 @@ Public Class POSCalculateTransactionTime
         Dim systemDateFormat As String
         Dim dtOrderCalculateTime As DataTable
         Dim sbOrderCalculateTime() As Text.StringBuilder = {}
-        Dim error_detail As String
+        Dim orderCalculateTimeRows As String
         Dim loopIndex As Integer
 
         startSaleDateFormat = FormatDateForMySQL(startSaleDate)
@@ -148,10 +148,10 @@ Public Class POSCalculateTransactionTime
                               ", StartSaleDate = " & Format(startSaleDate, "dd/MM/yyyy") & _
                               ", EndSaleDate = " & Format(endSaleDate, "dd/MM/yyyy")
                 For blockIndex = 0 To sbOrderCalculateTime.Length - 1
-                    error_detail = sbOrderCalculateTime(blockIndex).ToString
-                    If error_detail <> "" Then
-                        error_detail = Mid(error_detail, 1, Len(error_detail) - 2)
-                        CalculateTransactionTimeMySQL.InsertGroupOfOrderCalculateTime(dbUtil, conn, trans, error_detail)
+                    orderCalculateTimeRows = sbOrderCalculateTime(blockIndex).ToString
+                    If orderCalculateTimeRows <> "" Then
+                        orderCalculateTimeRows = Mid(orderCalculateTimeRows, 1, Len(orderCalculateTimeRows) - 2)
+                        CalculateTransactionTimeMySQL.InsertGroupOfOrderCalculateTime(dbUtil, conn, trans, orderCalculateTimeRows)
                     End If
                 Next
 
