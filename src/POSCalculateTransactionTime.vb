@@ -45,7 +45,7 @@ Public Class POSCalculateTransactionTime
             If dtOrderCalculateTime.Rows.Count = 0 Then
                 trans = conn.BeginTransaction(IsolationLevel.Serializable)
                 Try
-                    errorDetail = "Delete Data To OrderTransactionTimeDetail For ShopID = " & CStr(shopID) & _
+                    errorDetail = "Delete Data To OrderTransactionTimeDetail For ShopID = " & shopID & _
                                   ", StartSaleDate = " & Format(startSaleDate, "dd/MM/yyyy") & _
                                   ", EndSaleDate = " & Format(endSaleDate, "dd/MM/yyyy")
                     CalculateTransactionTimeMySQL.DeleteOrderCalculateTime(dbUtil, conn, trans, startSaleDateFormat, endSaleDateFormat, shopID)
@@ -139,12 +139,12 @@ Public Class POSCalculateTransactionTime
 
             trans = conn.BeginTransaction(IsolationLevel.Serializable)
             Try
-                errorDetail = "Delete Data To OrderTransactionTimeDetail For ShopID = " & CStr(shopID) & _
+                errorDetail = "Delete Data To OrderTransactionTimeDetail For ShopID = " & shopID & _
                               ", StartSaleDate = " & Format(startSaleDate, "dd/MM/yyyy") & _
                               ", EndSaleDate = " & Format(endSaleDate, "dd/MM/yyyy")
                 CalculateTransactionTimeMySQL.DeleteOrderCalculateTime(dbUtil, conn, trans, startSaleDateFormat, endSaleDateFormat, shopID)
 
-                errorDetail = "Insert Data To OrderTransactionTimeDetail For ShopID = " & CStr(shopID) & _
+                errorDetail = "Insert Data To OrderTransactionTimeDetail For ShopID = " & shopID & _
                               ", StartSaleDate = " & Format(startSaleDate, "dd/MM/yyyy") & _
                               ", EndSaleDate = " & Format(endSaleDate, "dd/MM/yyyy")
                 For blockIndex = 0 To sbOrderCalculateTime.Length - 1
